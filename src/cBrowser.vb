@@ -140,7 +140,6 @@ bad:
                 .setRequestHeader("Content-Type", "application/x-www-form-urlencoded")
             End If
             If authHeader <> Nothing Then
-                xhr.setRequestHeader("Content-Type", "application/x-www-form-urlencoded")
                 xhr.setRequestHeader("Authorization", authHeader)
             End If
             xhr.send(data)
@@ -170,7 +169,7 @@ bad:
             pIeOB = Nothing
         End If
     End Sub
-    Private Sub pIeOB_OnQuit()
+    Private Sub pIeOB_OnQuit() Handles pIeOB.OnQuit
         pLockActive = False
     End Sub
 End Class
