@@ -5,10 +5,10 @@ Imports SHDocVw
 ' Windows and the default proxy are shared by all tests, so they run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-Public Class Tests
+Public Class HttpTests
     ''' <summary>
-    ''' Starts a listener on a free port of this machine that answers each of count requests with the
-    ''' given status and body, and hands back what arrived. With anyHost it serves as a proxy.
+    ''' Starts a listener on a free port of this machine that answers each of count requests with
+    ''' the given status and the body "reply", and hands back what arrived; with anyHost, as a proxy.
     ''' </summary>
     Friend Shared Function Answer(status As Integer, ByRef address As String, Optional anyHost As Boolean = False, Optional count As Integer = 1) As Task(Of List(Of (request As HttpListenerRequest, body As String)))
         Dim free As New Sockets.TcpListener(IPAddress.Loopback, 0)
@@ -25,6 +25,8 @@ Public Class Tests
                                 Dim context = listener.GetContext()
                                 got.Add((context.Request, New StreamReader(context.Request.InputStream).ReadToEnd()))
                                 context.Response.StatusCode = status
+                                ' Mono's listener writes a stray answer on a kept-alive connection when it stops.
+                                context.Response.KeepAlive = False
                                 context.Response.Headers("X-Test") = "answered"
                                 Dim bytes = Text.Encoding.UTF8.GetBytes("reply")
                                 context.Response.ContentLength64 = bytes.Length
@@ -116,6 +118,21 @@ Public Class WindowTests
             Assert.False(f.Visible)
         Next
     End Sub
+
+    <Fact>
+    Public Sub ConsentDialogLinksOpenTheirPages()
+        Dim f As New frmGA
+        f.Show()
+        Dim click = GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        click.Invoke(f.Controls("lblGALink"), {EventArgs.Empty})
+        click.Invoke(f.Controls("lblPrivacyLink"), {EventArgs.Empty})
+        Dim opened = Application.OpenForms.OfType(Of InternetExplorer).ToList()
+        Assert.Equal(2, opened.Count)
+        Assert.Contains("/analytics/terms/", opened(0).Text)
+        Assert.Equal("http://127.0.0.1/privacy.html", opened(1).Text)
+        opened.ForEach(Sub(ie) ie.Quit())
+        f.Close()
+    End Sub
 End Class
 
 Public Class UsageTests
@@ -125,14 +142,14 @@ Public Class UsageTests
     <Fact>
     Public Sub UsageReporting()
         Dim address As String = Nothing
-        Dim got = Tests.Answer(200, address, True, 2)
+        Dim got = HttpTests.Answer(200, address, True, 2)
         WebRequest.DefaultWebProxy = New WebProxy(address)
         Dim measure As New cUAMeasure
         measure.postAppView("Main").postAppKill().tearDown()
         Dim start = got.Result(0), ending = got.Result(1)
         Assert.Equal("POST", start.request.HttpMethod)
         Assert.Equal("http://www.google-analytics.com/collect", start.request.RawUrl)
-        Assert.Equal({"v=1", "tid=" & UA.getUACode(), "cid=" & UA.getUserHash(), "t=appview", "an=" & UA.getName(),
+        Assert.Equal({"v=1", "tid=UA-TEST-1", "cid=" & UA.getUserHash(), "t=appview", "an=" & UA.getName(),
                       "av=" & UA.getVersion(), "cd=Main", "sc=start"}, start.body.Split("&"c))
         Assert.Equal(start.body.Replace("sc=start", "sc=end"), ending.body)
         Assert.Null(measure.browser)
