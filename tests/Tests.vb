@@ -84,9 +84,10 @@ Public Class WindowTests
     Public Sub BrowserWindow()
         Dim b = New cBrowser().init().Navigate("http://127.0.0.1/page")
         Assert.Equal("http://127.0.0.1/page", b.url)
-        Assert.True(b.browser.Visible)
-        Assert.True(b.browser.AddressBar)
+        Dim ie As InternetExplorer = b.browser
+        Assert.True(ie.Visible And ie.AddressBar)
         b.tearDown()
+        Assert.True(ie.IsDisposed)
         Call New cBrowser().tearDown()
     End Sub
 

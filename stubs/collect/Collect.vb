@@ -10,7 +10,7 @@ Module Collect
         ' A proxied request names the collect host, so the prefix takes any host name.
         listener.Prefixes.Add("http://+:" & args(0) & "/")
         listener.Start()
-        Console.WriteLine("collect: listening on 127.0.0.1:" & args(0))
+        Console.WriteLine("collect: listening on port " & args(0))
         Do
             Dim context = listener.GetContext()
             Using reader As New StreamReader(context.Request.InputStream)
