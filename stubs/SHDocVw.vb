@@ -2,10 +2,6 @@
 ' here: a plain Windows Forms window that shows the address it is sent to and loads no page.
 Namespace Global.SHDocVw
     Public Enum tagREADYSTATE
-        READYSTATE_UNINITIALIZED = 0
-        READYSTATE_LOADING = 1
-        READYSTATE_LOADED = 2
-        READYSTATE_INTERACTIVE = 3
         READYSTATE_COMPLETE = 4
     End Enum
 
