@@ -32,7 +32,7 @@ Public Class cUAMeasure
         On Error GoTo bad
         If pOptOut = False Then
             ' This is kept so postAppKill sends the same fields with sc=end.
-            pPostData = "v=1&tid=" & pUACode & "&cid=" & pID & "&t=appview&an=" & pName & "&av=" & pVersion & "&cd=" & page
+            pPostData = "v=1&tid=" & Net.WebUtility.UrlEncode(pUACode) & "&cid=" & Net.WebUtility.UrlEncode(pID) & "&t=appview&an=" & Net.WebUtility.UrlEncode(pName) & "&av=" & Net.WebUtility.UrlEncode(pVersion) & "&cd=" & Net.WebUtility.UrlEncode(page)
             pBrowser.httpPost(pUrl, pPostData & "&sc=start")
         End If
         Return Me
