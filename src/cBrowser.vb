@@ -13,7 +13,7 @@ Public Class cBrowser
     Private pDeniedCode As String
     Private pResponseHeaders As String
     Private pOptionUrl As String
-    Private pHtml As String
+    Private pUrl As String
     Private pText As String
     Private WithEvents pIeOB As InternetExplorer
     Private pStatus As Long
@@ -72,11 +72,11 @@ bad:
     End Property
 
     ''' <summary>
-    ''' Holds the last address given to Navigate or httpPost, not page HTML.
+    ''' Holds the last address given to Navigate or httpPost.
     ''' </summary>
     Public ReadOnly Property url() As String
         Get
-            Return pHtml
+            Return pUrl
         End Get
     End Property
 
@@ -88,7 +88,7 @@ bad:
     Public Function Navigate(fn As String,
                               Optional lockDown As Boolean = False,
                               Optional visible As Boolean = True) As cBrowser
-        pHtml = fn
+        pUrl = fn
         pLockdown = lockDown
 
         pSuccessCode = Nothing
@@ -103,7 +103,7 @@ bad:
             End If
             .Visible = visible
 
-            .Navigate2(pHtml)
+            .Navigate2(pUrl)
             pLockActive = True
             ' DoEvents keeps the form responsive and lets the OnQuit event run while waiting.
             Do
@@ -124,7 +124,7 @@ bad:
           Optional authHeader As String = Nothing,
           Optional ByVal additionalHeaders As Object = Nothing,
           Optional method As String = "POST") As String
-        pHtml = fn
+        pUrl = fn
         Dim o As Object = New Object
         Dim xhr As ServerXMLHTTP60
         xhr = New ServerXMLHTTP60
@@ -133,7 +133,7 @@ bad:
             .setOption(SERVERXMLHTTP_OPTION.SXH_OPTION_IGNORE_SERVER_SSL_CERT_ERROR_FLAGS, 0)
             ' With False the call is synchronous, so send blocks and storeStuff reads a finished
             ' response.
-            .open(method, pHtml, False)
+            .open(method, pUrl, False)
             If isjson Then
                 .setRequestHeader("Content-Type", "application/json")
             Else
