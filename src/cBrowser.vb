@@ -125,13 +125,12 @@ bad:
           Optional ByVal additionalHeaders As Object = Nothing,
           Optional method As String = "POST") As String
         pUrl = fn
-        Dim o As Object = New Object
         Dim xhr As ServerXMLHTTP60
         xhr = New ServerXMLHTTP60
         With xhr
             ' A flag value of 0 ignores no certificate errors.
             .setOption(SERVERXMLHTTP_OPTION.SXH_OPTION_IGNORE_SERVER_SSL_CERT_ERROR_FLAGS, 0)
-            ' With False the call is synchronous, so send blocks and storeStuff reads a finished
+            ' With False the call is synchronous, so send blocks and storeResponse reads a finished
             ' response.
             .open(method, pUrl, False)
             If isjson Then
@@ -143,13 +142,13 @@ bad:
                 xhr.setRequestHeader("Authorization", authHeader)
             End If
             xhr.send(data)
-            storeStuff(xhr)
+            storeResponse(xhr)
         End With
         ' The status code is not returned, so callers check isOk or status afterwards.
         httpPost = pText
         xhr = Nothing
     End Function
-    Private Sub storeStuff(o As Object)
+    Private Sub storeResponse(o As Object)
         With o
             pStatus = .status
             pText = .ResponseText
